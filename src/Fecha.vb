@@ -47,11 +47,14 @@ Public Class Fecha
         strMensaje = "0"
         If InStr(strCadena, e.KeyChar) = 0 Then
             ' Code 99 is a lowercase "c". It opens the attached calendar below the box, starting
-            ' at the current date, or at 01/01/1900 when the text is not a date.
+            ' at the current date, or at 01/01/1900 when the text is not a date. The box keeps its
+            ' text until a day is picked.
             If intPosicion = 99 And utilizaCalendario Then
                 MiCalendario.Top = Me.Top + Me.Height
                 MiCalendario.Left = Me.Left
+                RemoveHandler MiCalendario.DateChanged, AddressOf MiCalendario_DateChanged
                 MiCalendario.SetDate(Me.FechaDate)
+                AddHandler MiCalendario.DateChanged, AddressOf MiCalendario_DateChanged
                 MiCalendario.Visible = True
                 MiCalendario.Focus()
 
@@ -71,8 +74,8 @@ Public Class Fecha
             End If
             ' After two or five characters the separator is added before the typed digit lands, so
             ' "12" becomes "12/" and then the next digit. Backspace is excluded so deleting does
-            ' not add it back.
-            If Not intPosicion = 8 And (Me.Text.Length = 2 Or Me.Text.Length = 5) Then Me.AppendText(strSeparador)
+            ' not add it back, and Enter because it types no digit.
+            If Not intPosicion = 8 And Not intPosicion = 13 And (Me.Text.Length = 2 Or Me.Text.Length = 5) Then Me.AppendText(strSeparador)
         End If
     End Sub
 
@@ -190,9 +193,8 @@ Public Class Fecha
         Get
             If IsDate(Me.Text) Then
                 Dim fecha_ansi As String = ""
-                ' Fixed positions assume day, month, year in the order dd?mm?yyyy. For example,
-                ' dd/mm/yyyy gives "yyyymmdd 00:00:00", which sorts as text.
-                fecha_ansi = fecha_ansi & Me.Text.Substring(6, 4) & Me.Text.Substring(3, 2) & Me.Text.Substring(0, 2) & " 00:00:00"
+                ' The date read from the text gives "yyyymmdd 00:00:00", which sorts as text.
+                fecha_ansi = fecha_ansi & CDate(Me.Text).ToString("yyyyMMdd") & " 00:00:00"
                 Return fecha_ansi
             Else
                 Return ""

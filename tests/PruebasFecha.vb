@@ -126,6 +126,8 @@ Public Class PruebasFecha
 
     <Fact>
     Public Sub LaFechaSeLeeComoCadenaANSIYDate()
+        Teclea("251226")
+        Assert.Equal("20261225 00:00:00", caja.FechaANSI)
         caja.FechaDate = New Date(2026, 12, 25)
         Assert.Equal("25/12/2026", caja.Text)
         Assert.Equal("25/12/2026", caja.FechaCadena)
