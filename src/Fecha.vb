@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Public Class Fecha
     Inherits System.Windows.Forms.TextBox
     Dim strMascara As String
-    Dim strCadena As String
+    Dim strPermitidos As String
     Dim strSeparador As String
     Dim strMensaje As String
     Dim utilizaCalendario As Boolean
@@ -14,7 +14,7 @@ Public Class Fecha
         InitializeComponent()
         ' Only digits, "*", backspace (8) and enter (13) reach the text. Every other key is
         ' swallowed.
-        strCadena = "0123456789*" & Chr(8) & Chr(13)
+        strPermitidos = "0123456789*" & Chr(8) & Chr(13)
         strSeparador = "/"
         strMensaje = "0"
         strMascara = ""
@@ -45,7 +45,7 @@ Public Class Fecha
         Dim intPosicion As Short = Asc(e.KeyChar)
         ' The message only reflects the latest keystroke.
         strMensaje = "0"
-        If InStr(strCadena, e.KeyChar) = 0 Then
+        If InStr(strPermitidos, e.KeyChar) = 0 Then
             ' Code 99 is a lowercase "c". It opens the attached calendar below the box, starting
             ' at the current date, or at 01/01/1900 when the text is not a date. The box keeps its
             ' text until a day is picked.
