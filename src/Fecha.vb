@@ -12,9 +12,8 @@ Public Class Fecha
     Public Sub New()
         MyBase.New()
         InitializeComponent()
-        ' Only digits, "*", backspace (8) and enter (13) reach the text. Every other key is
-        ' swallowed.
-        strPermitidos = "0123456789*" & Chr(8) & Chr(13)
+        ' Only digits, "*", backspace and enter reach the text. Every other key is swallowed.
+        strPermitidos = "0123456789*" & ControlChars.Back & ControlChars.Cr
         strSeparador = "/"
         strMensaje = "0"
         strMascara = ""
@@ -42,14 +41,13 @@ Public Class Fecha
     End Sub
 
     Private Sub Fecha_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
-        Dim intPosicion As Short = Asc(e.KeyChar)
         ' The message only reflects the latest keystroke.
         strMensaje = "0"
         If InStr(strPermitidos, e.KeyChar) = 0 Then
-            ' Code 99 is a lowercase "c". It opens the attached calendar below the box, starting
-            ' at the current date, or at 01/01/1900 when the text is not a date. The box keeps its
-            ' text until a day is picked.
-            If intPosicion = 99 And utilizaCalendario Then
+            ' A lowercase "c" opens the attached calendar below the box, starting at the current
+            ' date, or at 01/01/1900 when the text is not a date. The box keeps its text until a day
+            ' is picked.
+            If e.KeyChar = "c"c And utilizaCalendario Then
                 MiCalendario.Top = Me.Top + Me.Height
                 MiCalendario.Left = Me.Left
                 RemoveHandler MiCalendario.DateChanged, AddressOf MiCalendario_DateChanged
@@ -63,7 +61,7 @@ Public Class Fecha
         Else
             ' The blank mask is cleared before the first keystroke so typing starts from empty.
             If Me.Text = strMascara Then Me.Text = ""
-            If intPosicion = 42 Then
+            If e.KeyChar = "*"c Then
                 Me.Text = Now.ToShortDateString
                 ' ToShortDateString follows the current culture, so its "/" is swapped for the
                 ' chosen separator.
@@ -75,7 +73,7 @@ Public Class Fecha
             ' After two or five characters the separator is added before the typed digit lands, so
             ' "12" becomes "12/" and then the next digit. Backspace is excluded so deleting does
             ' not add it back, and Enter because it types no digit.
-            If Not intPosicion = 8 And Not intPosicion = 13 And (Me.Text.Length = 2 Or Me.Text.Length = 5) Then Me.AppendText(strSeparador)
+            If Not e.KeyChar = ControlChars.Back And Not e.KeyChar = ControlChars.Cr And (Me.Text.Length = 2 Or Me.Text.Length = 5) Then Me.AppendText(strSeparador)
         End If
     End Sub
 

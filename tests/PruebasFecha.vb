@@ -48,7 +48,7 @@ Public Class PruebasFecha
         caja.SelectionStart = caja.TextLength
         Teclea("2512")
         Assert.Equal("25/12", caja.Text)
-        Teclea(Chr(8))
+        Teclea(ControlChars.Back)
         Assert.Equal("25/1", caja.Text)
     End Sub
 
