@@ -190,10 +190,8 @@ Public Class Fecha
     Public ReadOnly Property FechaANSI() As String
         Get
             If IsDate(Me.Text) Then
-                Dim fecha_ansi As String = ""
                 ' The date read from the text gives "yyyymmdd 00:00:00", which sorts as text.
-                fecha_ansi = fecha_ansi & CDate(Me.Text).ToString("yyyyMMdd") & " 00:00:00"
-                Return fecha_ansi
+                Return CDate(Me.Text).ToString("yyyyMMdd") & " 00:00:00"
             Else
                 Return ""
             End If
